@@ -43,7 +43,7 @@ Module Proxy
         Dim loKey As RegistryKey = Nothing
         Try
             loKey = Registry.LocalMachine.CreateSubKey("Software\Fabrikam\wIntegrateProxy")
-        Catch ex As Security.SecurityException
+        Catch ex As System.Security.SecurityException
             myLog.WriteEntry("You do not have permission to access the registry. Contact the systems administrator.")
         Catch ex As IO.IOException
             myLog.WriteEntry("An error occurred while opening the registry. Contact the systems administrator.")

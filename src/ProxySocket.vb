@@ -102,6 +102,7 @@ Public Class ProxySocket
     ' Fire it up
     Public Sub StartProcessing()
         OpenOutboundSocket()
+        If ClosedAlready Then Return
         StartServerRead()
         StartClientRead()
     End Sub
@@ -226,13 +227,14 @@ Public Class ProxySocket
         Dim [Cstr] As String
         Dim ConnectionFailed As Boolean ' True when we get an exception
 
-        ip = Dns.GetHostEntry(RemoteName).AddressList(0)
         [Cstr] = "Opening socket from " + ClientIP + " to " + Destination + " via " + RemoteName + ":" & RemotePort
+        LogMessage([Cstr])
         ConnectionFailed = False
-        RemoteEndPoint = New IPEndPoint(ip, RemotePort)
         OutboundClient = New TcpClient()
 
         Try
+            ip = Dns.GetHostEntry(RemoteName).AddressList(0)
+            RemoteEndPoint = New IPEndPoint(ip, RemotePort)
             ' Connect the outbound socket
             OutboundClient.Connect(RemoteEndPoint)
             OutboundStream = OutboundClient.GetStream()
