@@ -89,7 +89,7 @@ Public Class ProxyTests
 
             Dim clientEnd As String = client.Client.LocalEndPoint.ToString()
             client.Close()
-            Assert.Equal(0, far.GetStream().Read(New Byte(0) {}, 0, 1))
+            AssertClosed(far)
 
             Dim log As String = New StreamReader(New FileStream(logFile, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)).ReadToEnd()
             Assert.Contains("Opening socket from " & clientEnd & " to //127.0.0.1:", log)
