@@ -6,10 +6,10 @@ Imports System.IO
 
 Module Proxy
     Private InboundInterface As New InboundInterface
-    Public ListenPort As Integer
-    Public Destination As String
-    Public RemoteProxyName As String
-    Public RemoteProxyPort As Integer
+    Public ListenPort As Integer = 2250
+    Public Destination As String = "vision4.fabrikam.example:23"
+    Public RemoteProxyName As String = "proxy.fabrikam.example"
+    Public RemoteProxyPort As Integer = 2250
     Private ListenThread As Thread
     Private LogStream As TextWriter
     Dim myLog As New EventLog()
@@ -49,6 +49,9 @@ Module Proxy
             myLog.WriteEntry("An error occurred while opening the registry. Contact the systems administrator.")
         End Try
 
+        ' Without the key the settings keep their last values, the defaults above at first.
+        If loKey Is Nothing Then Return
+
         ' CreateSubKey makes the key if it is absent, so on first run every value below falls back
         ' to its default.
         ListenPort = CInt(loKey.GetValue("ListenPort", 2250))
@@ -82,6 +85,8 @@ Module Proxy
                 .Listener.Start()
             Catch ex As Exception
                 myLog.WriteEntry("Listener " & .IPAddress.ToString & ":" & CStr(ListenPort) & " could not start.  Error: " & ex.Message)
+                ' With no listener there is nothing to accept; a restart from the settings tries again.
+                Exit Sub
             End Try
 
             Dim acceptedSocket As Socket

@@ -110,16 +110,23 @@ Public Class ProxySocket
     ' Closes both sides of the pipe
     Public Sub Shutdown()
 
-        ' If we already tore down the socket, don't do the work again
-        If (ClosedAlready) Then Return
-        ClosedAlready = True
+        ' If we already tore down the socket, don't do the work again. Both callbacks can
+        ' get here at once, so the check and the set are one step.
+        SyncLock Me
+            If (ClosedAlready) Then Return
+            ClosedAlready = True
+        End SyncLock
 
         LogMessage("Closing socket from " + ClientIP + " to " + Destination)
 
         ' Close the inbound socket
         If (Not InboundSocket Is Nothing) Then
 
-            InboundSocket.Shutdown(SocketShutdown.Both)
+            Try
+                InboundSocket.Shutdown(SocketShutdown.Both)
+            Catch e As SocketException
+                ' A reset connection is no longer connected; it is closed all the same
+            End Try
             InboundSocket.Close()
             InboundSocket = Nothing
 
@@ -155,9 +162,15 @@ Public Class ProxySocket
     ' asynchronous read with a callback.
     Private Sub StartClientRead()
 
-        ' Start reading - the DataFromClient callback will do the rest
-        InboundSocket.BeginReceive(ClientBuffer, 0, ClientBuffer.Length, _
-            SocketFlags.Partial, New AsyncCallback(AddressOf Me.DataFromClient), Nothing)
+        ' Start reading - the DataFromClient callback will do the rest. The other side's
+        ' callback may have torn the pipe down already.
+        Try
+            InboundSocket.BeginReceive(ClientBuffer, 0, ClientBuffer.Length, _
+                SocketFlags.None, New AsyncCallback(AddressOf Me.DataFromClient), Nothing)
+        Catch e As Exception
+            Shutdown()
+            RaiseEvent SocketClosed(Me)
+        End Try
 
     End Sub
     Private Sub DataFromClient(ByVal AsyncResult As IAsyncResult)
@@ -185,7 +198,13 @@ Public Class ProxySocket
             Shutdown()
             RaiseEvent SocketClosed(Me)
         Else
-            SendToServer(ClientBuffer, 0, bytesRead)
+            Try
+                SendToServer(ClientBuffer, 0, bytesRead)
+            Catch e As Exception
+                Shutdown()
+                RaiseEvent SocketClosed(Me)
+                Return
+            End Try
             StartClientRead()
         End If
 
@@ -276,9 +295,14 @@ Public Class ProxySocket
         ' Useful processing happen concurrently, only read the first
         ' block in this call.
 
-        OutboundStream.BeginRead(EncryptedMessage, InboundBytesReceived, _
-            EncryptedMessageLength - InboundBytesReceived, _
-            AddressOf Me.DataFromServer, Nothing)
+        Try
+            OutboundStream.BeginRead(EncryptedMessage, InboundBytesReceived, _
+                EncryptedMessageLength - InboundBytesReceived, _
+                AddressOf Me.DataFromServer, Nothing)
+        Catch e As Exception
+            Shutdown()
+            RaiseEvent SocketClosed(Me)
+        End Try
 
     End Sub
     Private Sub DataFromServer(ByVal AsyncResult As IAsyncResult)
@@ -315,12 +339,17 @@ Public Class ProxySocket
                 ' Yep. Extract the message length, and reinstall a decryption
                 ' tail to wrap the message.
 
-                clearMessage = Decryptor.TransformFinalBlock(EncryptedMessage, _
-                                                             0, _
-                                                             EncryptedMessageLength)
-                EncryptedMessageLength = GetMessageLen(clearMessage)
+                Try
+                    clearMessage = Decryptor.TransformFinalBlock(EncryptedMessage, _
+                                                                 0, _
+                                                                 EncryptedMessageLength)
+                    EncryptedMessageLength = GetMessageLen(clearMessage)
+                Catch e As CryptographicException
+                    EncryptedMessageLength = -1
+                End Try
 
-                ' An encrypted message always fills one or more whole cipher blocks
+                ' An encrypted message always fills one or more whole cipher blocks, and a
+                ' header that doesn't decrypt gives no length
                 If EncryptedMessageLength <= 0 OrElse _
                    EncryptedMessageLength Mod Decryptor.InputBlockSize <> 0 Then
                     Shutdown()
@@ -335,11 +364,17 @@ Public Class ProxySocket
 
                 ' Nope. Got the message. Forward the message. Reset the pipeline for the
                 ' next message
-                cryptBuffer = Decryptor.TransformFinalBlock(EncryptedMessage, _
-                              0, _
-                              EncryptedMessageLength)
+                Try
+                    cryptBuffer = Decryptor.TransformFinalBlock(EncryptedMessage, _
+                                  0, _
+                                  EncryptedMessageLength)
 
-                InboundSocket.Send(cryptBuffer, 0, cryptBuffer.Length, SocketFlags.None)
+                    InboundSocket.Send(cryptBuffer, 0, cryptBuffer.Length, SocketFlags.None)
+                Catch e As Exception
+                    Shutdown()
+                    RaiseEvent SocketClosed(Me)
+                    Return
+                End Try
 
                 LookingForMsgHeader = True
                 InboundBytesReceived = 0

@@ -26,14 +26,21 @@ Partial Public Class SettingsForm
             Exit Sub
         End If
 
+        ' A port that is blank, pasted non-digits or too large is refused before anything stops.
+        Dim port, proxyPort As UShort
+        If Not UShort.TryParse(txtPort.Text, port) OrElse Not UShort.TryParse(txtProxyPort.Text, proxyPort) Then
+            MessageBox.Show("My Port Number and Vision Proxy Port must be numbers from 0 to 65535.")
+            Exit Sub
+        End If
+
         ' The listener stops before the new values are written so its port is free when
         ' StartListener binds again.
         Proxy.StopListener()
-        loKey.SetValue("ListenPort", CInt(txtPort.Text))
+        loKey.SetValue("ListenPort", CInt(port))
         ' Stored as "host:port", the form that VisibleChanged splits apart.
         loKey.SetValue("Destination", txtHostName.Text & ":" & txtHostPort.Text)
         loKey.SetValue("RemoteProxyName", txtProxyName.Text)
-        loKey.SetValue("RemoteProxyPort", CInt(txtProxyPort.Text))
+        loKey.SetValue("RemoteProxyPort", CInt(proxyPort))
 
         lblRestarting.Visible = True
         ' Lets the restarting label paint before StartListener runs on this thread.

@@ -21,6 +21,27 @@ Public Class ProxyTests
         Connect(port).Close()
         main.ExitSelect(Nothing, EventArgs.Empty)
         Assert.Throws(Of SocketException)(Sub() Call New TcpClient("127.0.0.1", port).Close())
+
+        ' A listen port in use is logged to the event log, and the program goes on. It runs as a
+        ' user starts it, as this test host keeps a thread's failure from ending the process.
+        Dim busy As New TcpListener(IPAddress.Loopback, port)
+        busy.Start()
+        Dim events As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+        Dim start As New ProcessStartInfo("mono", GetType(MainForm).Assembly.Location)
+        start.UseShellExecute = False
+        start.EnvironmentVariables("MONO_EVENTLOG_TYPE") = "local:" & events
+        Dim program As Process = Process.Start(start)
+        Try
+            Dim deadline As DateTime = DateTime.Now.AddSeconds(20)
+            Do Until Directory.Exists(events) AndAlso Directory.GetFiles(events, "*", SearchOption.AllDirectories).Any(Function(entry) File.ReadAllText(entry).Contains("Listener 127.0.0.1:" & port & " could not start"))
+                Assert.True(DateTime.Now < deadline AndAlso Not program.HasExited)
+                Thread.Sleep(100)
+            Loop
+            Assert.False(program.WaitForExit(1000))
+        Finally
+            If Not program.HasExited Then program.Kill()
+            busy.Stop()
+        End Try
     End Sub
 
     <Fact>
@@ -46,6 +67,12 @@ Public Class ProxyTests
 
             Assert.True(TypeKey(dialog.txtPort, "a"c))
             Assert.False(TypeKey(dialog.txtProxyPort, "7"c))
+
+            ' A cleared port is refused with a message, before the listener stops
+            dialog.txtPort.Text = ""
+            Assert.True(ClickShowsMessage(dialog))
+            Assert.Equal(oldPort, SettingsKey().GetValue("ListenPort"))
+            Connect(oldPort).Close()
 
             dialog.txtPort.Text = CStr(newPort)
             CType(dialog.AcceptButton, Button).PerformClick()
@@ -94,6 +121,17 @@ Public Class ProxyTests
             Dim log As String = New StreamReader(New FileStream(logFile, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)).ReadToEnd()
             Assert.Contains("Opening socket from " & clientEnd & " to //127.0.0.1:", log)
             Assert.Contains("Closing socket from " & clientEnd & " to //127.0.0.1:", log)
+
+            ' A client that resets its connection closes that tunnel, and the program goes on
+            client = Connect(port)
+            accept = destination.AcceptTcpClientAsync()
+            Assert.True(accept.Wait(5000))
+            far = accept.Result
+            far.GetStream().ReadTimeout = 5000
+            client.Client.LingerState = New LingerOption(True, 0)
+            client.Client.Close()
+            AssertClosed(far)
+            Connect(port).Close()
         Finally
             main.ExitSelect(Nothing, EventArgs.Empty)
             destination.Stop()
@@ -116,7 +154,7 @@ Public Class ProxyTests
     End Sub
 
     <Fact>
-    Public Sub RemoteLengthOfNoWholeBlocksClosesClient()
+    Public Sub BadHeaderFromRemoteClosesClient()
         Dim remote As New TcpListener(IPAddress.Loopback, 0)
         remote.Start()
         Dim port As Integer = FreePort()
@@ -128,6 +166,13 @@ Public Class ProxyTests
             Assert.True(accept.Wait(5000))
             Dim header() As Byte = RemoteProxy.NewCipher().CreateEncryptor().TransformFinalBlock(New Byte() {0, 0, 0, 20}, 0, 4)
             accept.Result.GetStream().Write(header, 0, header.Length)
+            AssertClosed(client)
+
+            ' A server that doesn't speak the framing sends a header that doesn't decrypt
+            client = Connect(port)
+            accept = remote.AcceptTcpClientAsync()
+            Assert.True(accept.Wait(5000))
+            Send(accept.Result, "SSH-2.0-OpenSSH_9.2p1 Debian")
             AssertClosed(client)
         Finally
             main.ExitSelect(Nothing, EventArgs.Empty)
@@ -146,6 +191,7 @@ Public Class ProxyTests
         key.SetValue("RemoteProxyName", remoteName)
         key.SetValue("RemoteProxyPort", remotePort)
         key.SetValue("LogFile", logFile)
+        key.Close() ' saved for a program started in its own process
     End Sub
 
     Private Shared Function FreePort() As Integer
@@ -187,6 +233,25 @@ Public Class ProxyTests
             received += read
         End While
         Return Encoding.ASCII.GetString(buffer, 0, received)
+    End Function
+
+    ' Clicks Change Settings, closes any message box that it shows, and returns whether one was shown
+    Private Shared Function ClickShowsMessage(ByVal dialog As SettingsForm) As Boolean
+        Dim shown As Boolean = False
+        Dim closer As New Windows.Forms.Timer()
+        closer.Interval = 100
+        AddHandler closer.Tick, Sub()
+                                    For Each open As Form In Application.OpenForms.Cast(Of Form)().ToArray()
+                                        If open IsNot dialog Then
+                                            shown = True
+                                            open.Close()
+                                        End If
+                                    Next
+                                End Sub
+        closer.Start()
+        CType(dialog.AcceptButton, Button).PerformClick()
+        closer.Dispose()
+        Return shown
     End Function
 
     ' Raises KeyPress on the box as a typed key would, and returns whether it was refused
