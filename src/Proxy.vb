@@ -76,8 +76,6 @@ Module Proxy
     End Sub
 
     Public Sub ListenThreadStart()
-        Dim me_ As Thread = Thread.CurrentThread
-
         With InboundInterface
             Dim EndPoint As New System.Net.IPEndPoint(.IPAddress, ListenPort)
             Try

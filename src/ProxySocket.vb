@@ -243,12 +243,8 @@ Public Class ProxySocket
     Private Sub OpenOutboundSocket()
         Dim ip As IPAddress
         Dim RemoteEndPoint As IPEndPoint
-        Dim [Cstr] As String
-        Dim ConnectionFailed As Boolean ' True when we get an exception
 
-        [Cstr] = "Opening socket from " + ClientIP + " to " + Destination + " via " + RemoteName + ":" & RemotePort
-        LogMessage([Cstr])
-        ConnectionFailed = False
+        LogMessage("Opening socket from " + ClientIP + " to " + Destination + " via " + RemoteName + ":" & RemotePort)
         OutboundClient = New TcpClient()
 
         Try
