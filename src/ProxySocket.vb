@@ -304,8 +304,8 @@ Public Class ProxySocket
     Private Sub DataFromServer(ByVal AsyncResult As IAsyncResult)
 
         Dim count As Integer 'Count of bytes read in this round
-        Dim clearMessage() As Byte ' Decrypted message
-        Dim cryptBuffer() As Byte 'Encrypted data
+        Dim clearMessage() As Byte ' Decrypted header
+        Dim clearData() As Byte ' Decrypted message body
 
         ' Collect the results of the read
         Try
@@ -361,11 +361,11 @@ Public Class ProxySocket
                 ' Nope. Got the message. Forward the message. Reset the pipeline for the
                 ' next message
                 Try
-                    cryptBuffer = Decryptor.TransformFinalBlock(EncryptedMessage, _
+                    clearData = Decryptor.TransformFinalBlock(EncryptedMessage, _
                                   0, _
                                   EncryptedMessageLength)
 
-                    InboundSocket.Send(cryptBuffer, 0, cryptBuffer.Length, SocketFlags.None)
+                    InboundSocket.Send(clearData, 0, clearData.Length, SocketFlags.None)
                 Catch e As Exception
                     Shutdown()
                     RaiseEvent SocketClosed(Me)
