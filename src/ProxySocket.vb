@@ -398,7 +398,7 @@ Public Class ProxySocket
             Return -1
         End If
 
-        Return (ClearMessage(0) * &H800000 * 2) + _
+        Return (ClearMessage(0) * &H1000000) + _
                (ClearMessage(1) * &H10000) + _
                (ClearMessage(2) * &H100) + _
                (ClearMessage(3) * &H1)
@@ -411,9 +411,9 @@ Public Class ProxySocket
         ' Prepare encrypted message header
         Static ms(3) As Byte
 
-        ms(0) = CType(CInt(len \ &H1000000), Byte)
-        ms(1) = CType(CInt(len \ &H10000) Mod &H100, Byte)
-        ms(2) = CType(CInt(len \ &H100) Mod &H100, Byte)
+        ms(0) = CType(len \ &H1000000, Byte)
+        ms(1) = CType((len \ &H10000) Mod &H100, Byte)
+        ms(2) = CType((len \ &H100) Mod &H100, Byte)
         ms(3) = CType(len Mod &H100, Byte)
 
         Return Encryptor.TransformFinalBlock(ms, 0, 4)
