@@ -83,8 +83,8 @@ Public Module RemoteProxy
 
     ' Reads one message and returns it decrypted; a closed connection throws
     Private Function ReadMessage(ByVal stream As Stream, ByVal decryptor As ICryptoTransform) As Byte()
-        Dim header() As Byte = ReadExactly(stream, 16)
-        Dim length As Integer = IPAddress.NetworkToHostOrder(BitConverter.ToInt32(decryptor.TransformFinalBlock(header, 0, 16), 0))
+        Dim header() As Byte = ReadExactly(stream, decryptor.InputBlockSize)
+        Dim length As Integer = IPAddress.NetworkToHostOrder(BitConverter.ToInt32(decryptor.TransformFinalBlock(header, 0, header.Length), 0))
         Dim body() As Byte = ReadExactly(stream, length)
         Return decryptor.TransformFinalBlock(body, 0, length)
     End Function
